@@ -71,9 +71,9 @@ Public Class Alerter
         ' empty table still gives a channel with no items.
         While mCounter < mDataSet.Tables(0).Rows.Count
             mXMLString = mXMLString & "<item>"
-            mXMLString = mXMLString & "<title>" & mDataSet.Tables(0).Rows(mCounter).Item("title") & "</title>"
-            mXMLString = mXMLString & "<link>" & mDataSet.Tables(0).Rows(mCounter).Item("link") & "</link>"
-            mXMLString = mXMLString & "<date>" & mDataSet.Tables(0).Rows(mCounter).Item("time") & "</date>"
+            mXMLString = mXMLString & "<title>" & System.Security.SecurityElement.Escape(mDataSet.Tables(0).Rows(mCounter).Item("title") & "") & "</title>"
+            mXMLString = mXMLString & "<link>" & System.Security.SecurityElement.Escape(mDataSet.Tables(0).Rows(mCounter).Item("link") & "") & "</link>"
+            mXMLString = mXMLString & "<date>" & System.Security.SecurityElement.Escape(mDataSet.Tables(0).Rows(mCounter).Item("time") & "") & "</date>"
             mXMLString = mXMLString & "</item>"
 
             mCounter = mCounter + 1
@@ -131,6 +131,7 @@ Public Class Alerter
 
 
         ftpSession.CurrentDirectory.PutFile(mFilePath)
+        ftpSession.Close()
 
     End Sub
 

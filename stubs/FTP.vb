@@ -6,11 +6,17 @@ Namespace KCommon.Net.FTP
         Public Property Server As String
         Public Property Port As Integer
         Public Property CurrentDirectory As RemoteDirectory
+        Private mClient As FtpClient
 
         Public Sub Connect(ByVal user As String, ByVal pass As String)
-            Dim client As New FtpClient(Server, user, pass, Port)
-            client.Connect()
-            CurrentDirectory = New RemoteDirectory(client)
+            mClient = New FtpClient(Server, user, pass, Port)
+            mClient.Connect()
+            CurrentDirectory = New RemoteDirectory(mClient)
+        End Sub
+
+        ' Logs out and closes the connection.
+        Public Sub Close()
+            mClient.Dispose()
         End Sub
     End Class
 

@@ -35,7 +35,7 @@ Public Class AlerterTests
             command.ExecuteNonQuery()
             command.CommandText = "INSERT INTO news VALUES ($title, 'http://localhost/' || $title, '2026-12-16')"
             command.Parameters.Add("$title", SqliteType.Text)
-            For Each title In {"First", "Second"}
+            For Each title In {"First", "Q&A <2>"}
                 command.Parameters(0).Value = title
                 command.ExecuteNonQuery()
             Next
@@ -46,8 +46,8 @@ Public Class AlerterTests
         alerter.BuildDataSet()
         alerter.RSSForm()
         alerter.RSSFileMakeup()
-        Assert.Equal("Second", CStr(alerter.modDataSet.Tables(0).Rows(1)("title")))
-        Assert.Equal(Channel & Item("First") & Item("Second") & "</channel></rss>", File.ReadAllText(mFolder & "feed.xml"))
+        Assert.Equal("Q&A <2>", CStr(alerter.modDataSet.Tables(0).Rows(1)("title")))
+        Assert.Equal(Channel & Item("First") & Item("Q&amp;A &lt;2&gt;") & "</channel></rss>", File.ReadAllText(mFolder & "feed.xml"))
     End Sub
 
     <Fact>
