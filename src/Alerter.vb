@@ -65,7 +65,7 @@ Public Class Alerter
         End Set
     End Property
     Public Sub RSSForm()
-        mXMLString = "<?xml version='1.0' encoding='" & mNotifierEncoding & "' ?><rss version='" & "2.0'><channel><title>" & mNotifierTitle & "</title><link>" & mNotifierLink & "</link><description>" & mNotifierDescription & "</description><language>" & mNotifierLanguage & "</language><generator>" & mNotifierGenerator & "</generator><ttl>10</ttl>"
+        mXMLString = "<?xml version='1.0' encoding='" & mNotifierEncoding & "' ?><rss version='2.0'><channel><title>" & mNotifierTitle & "</title><link>" & mNotifierLink & "</link><description>" & mNotifierDescription & "</description><language>" & mNotifierLanguage & "</language><generator>" & mNotifierGenerator & "</generator><ttl>10</ttl>"
         mCounter = 0
         ' Only the first table is read and each row needs "title", "link" and "time" columns; an
         ' empty table still gives a channel with no items.
