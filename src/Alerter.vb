@@ -97,13 +97,13 @@ Public Class Alerter
             ' Encoding.Default is the machine's ANSI code page, so the encoding passed to
             ' NofiticationDefine has to name that same code page; characters outside it are
             ' replaced.
-            Dim asciiBytes As Byte() =  _
+            Dim feedBytes As Byte() =  _
             System.Text.Encoding.Convert( _
                 System.Text.Encoding.Unicode, _
                 System.Text.Encoding.Default, _
                 System.Text.Encoding.Unicode.GetBytes(mXMLString) _
             )
-            mFile.Write(asciiBytes, 0, asciiBytes.Length)
+            mFile.Write(feedBytes, 0, feedBytes.Length)
 
             mFile.Close()
         End If
